@@ -1,0 +1,6 @@
+Option Strict On
+Option Explicit On
+
+
+Partial Public Class _default1
+End Class
