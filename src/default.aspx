@@ -1,0 +1,1 @@
+<%@ Page Inherits="CylaTia.Clients.WebMail._default1" AutoEventWireup="false" %>
