@@ -229,8 +229,8 @@ Public Class Global_WebMail
     End Class
 
     ''' <summary>
-    ''' When the work is queued, the caller does not wait for it and completes the request straight
-    ''' away.
+    ''' When the work is queued, the caller waits for it, and for its failure, before it completes the
+    ''' request, so that the answer is written first.
     ''' </summary>
     Private Sub BeginProcessRequest(ByVal state As ProxyRequest, ByVal runSynchronously As Boolean)
 
@@ -239,7 +239,7 @@ Public Class Global_WebMail
             Exit Sub
         End If
 
-        ThreadPool.QueueUserWorkItem(AddressOf DoBeginProxyRequest, state)
+        Tasks.Task.Run(Sub() DoBeginProxyRequest(state)).GetAwaiter().GetResult()
 
     End Sub
 

@@ -70,8 +70,18 @@ Public Class ProgramTests
 
 End Class
 
-''' <summary>Jobs 4 and 5 on a copy of src/ with thread model 2, and legacy bases expired (2).</summary>
+''' <summary>Jobs 4 and 5 on copies of src/ with thread models 1 and 2, and legacy bases expired (2).</summary>
 Public Class AsyncSiteTests
+
+    <Fact>
+    Public Sub XmppBindIsProxiedOnThePool_AndAnsweredBeforeTheRequestCompletes()
+        Using oSite As New StartedSite(18081, StartedSite.CopySite(1))
+            Using oService As New XmppService
+                Assert.Equal("<echo><body rid='5'/></echo>", oSite.Fetch("POST", "/xmpp/http-bind", Nothing, "<body rid='5'/>").Body)
+            End Using
+            Assert.Equal(403, oSite.Fetch("POST", "/xmpp/http-bind", Nothing, "<body rid='6'/>").Status)
+        End Using
+    End Sub
 
     <Fact>
     Public Sub XmppBindIsProxiedByTheAsyncHandler_AndLegacyBaseIsForbidden()

@@ -37,36 +37,31 @@ Namespace Global.CylaTia.Web
 
         ''' <summary>
         ''' Forwards the request's method, content type and body to sTarget and copies the answer's
-        ''' status code, content type and body back. A failure is thrown to the caller, but for a
-        ''' request queued on the thread pool (no HttpContext), which has already completed.
+        ''' status code, content type and body back. A failure is thrown to the caller.
         ''' </summary>
         Public Shared Sub ProcessRequest(ByVal request As HttpRequest, ByVal response As HttpResponse, ByVal sTarget As String, ByVal oSettings As Object)
-            Try
-                Dim oProxyRequest As HttpWebRequest = DirectCast(WebRequest.Create(sTarget), HttpWebRequest)
-                oProxyRequest.Method = request.HttpMethod
-                oProxyRequest.ContentType = request.ContentType
-                If request.HttpMethod <> "GET" Then
-                    Using oBody As Stream = oProxyRequest.GetRequestStream()
-                        request.InputStream.CopyTo(oBody)
-                    End Using
-                End If
-
-                Dim oProxyResponse As HttpWebResponse
-                Try
-                    oProxyResponse = DirectCast(oProxyRequest.GetResponse(), HttpWebResponse)
-                Catch ex As WebException When Not IsNothing(ex.Response)
-                    ' The service answered with an error status: pass that answer on too.
-                    oProxyResponse = DirectCast(ex.Response, HttpWebResponse)
-                End Try
-
-                Using oProxyResponse
-                    response.StatusCode = oProxyResponse.StatusCode
-                    response.ContentType = oProxyResponse.ContentType
-                    oProxyResponse.GetResponseStream().CopyTo(response.OutputStream)
+            Dim oProxyRequest As HttpWebRequest = DirectCast(WebRequest.Create(sTarget), HttpWebRequest)
+            oProxyRequest.Method = request.HttpMethod
+            oProxyRequest.ContentType = request.ContentType
+            If request.HttpMethod <> "GET" Then
+                Using oBody As Stream = oProxyRequest.GetRequestStream()
+                    request.InputStream.CopyTo(oBody)
                 End Using
-            Catch ex As Exception When IsNothing(HttpContext.Current)
-                ' Nobody is left to answer: an error here must not take the host down.
+            End If
+
+            Dim oProxyResponse As HttpWebResponse
+            Try
+                oProxyResponse = DirectCast(oProxyRequest.GetResponse(), HttpWebResponse)
+            Catch ex As WebException When Not IsNothing(ex.Response)
+                ' The service answered with an error status: pass that answer on too.
+                oProxyResponse = DirectCast(ex.Response, HttpWebResponse)
             End Try
+
+            Using oProxyResponse
+                response.StatusCode = oProxyResponse.StatusCode
+                response.ContentType = oProxyResponse.ContentType
+                oProxyResponse.GetResponseStream().CopyTo(response.OutputStream)
+            End Using
         End Sub
 
         ''' <summary>
