@@ -34,8 +34,8 @@ Public Class Global_WebMail
 
 #End Region
 
-    Private Shared Function AsyncBeginProxyCallback(ByVal sender As Object, ByVal cb As System.EventArgs, ByVal extraData As System.AsyncCallback, ByVal state As Object) As IAsyncResult
-        Return CylaTia.Web.PassThruProxy.BeginAsyncRequest(sender, cb, extraData, state)
+    Private Shared Function AsyncBeginProxyCallback(ByVal sender As Object, ByVal e As System.EventArgs, ByVal cb As System.AsyncCallback, ByVal extraData As Object) As IAsyncResult
+        Return CylaTia.Web.PassThruProxy.BeginAsyncRequest(sender, e, cb, extraData)
     End Function
 
     Private Shared Sub AsyncEndProxyCallback(ByVal asr As IAsyncResult)
