@@ -175,9 +175,9 @@ Public Class Global_WebMail
     ''' The extension is the text after the last dot, e.g. "/skins/blue/x.aspx" gives "aspx" and a
     ''' 403.
     ''' </summary>
-    Function DenyScripting(ByVal App As System.Web.HttpApplication, ByVal sURL As String, Optional ByVal sPath As String = "/skins/") As String
-        Dim sDeny As String
-        sDeny = False
+    Function DenyScripting(ByVal App As System.Web.HttpApplication, ByVal sURL As String, Optional ByVal sPath As String = "/skins/") As Boolean
+        Dim bDeny As Boolean
+        bDeny = False
 
         Try
             'check the requested URL
@@ -187,7 +187,7 @@ Public Class Global_WebMail
             Dim sLowerURL As String = sURL.ToLowerInvariant()
             Dim ulResources() As String
             ulResources = Split(sLowerURL, "?", 2, CompareMethod.Text)
-            Dim ValidExtensions() As String = {"dll", "exe", "aspx", "asp", "ascx", "config"}
+            Dim ScriptExtensions() As String = {"dll", "exe", "aspx", "asp", "ascx", "config"}
             Dim x As Integer
             Dim ext As String
 
@@ -199,13 +199,13 @@ Public Class Global_WebMail
                 If x > 0 Then 'We have an extension
                     ext = sLowerURL.Substring(x + 1)
 
-                    If Array.IndexOf(ValidExtensions, ext) >= 0 Then
+                    If Array.IndexOf(ScriptExtensions, ext) >= 0 Then
                         'forbidden
                         App.Response.StatusCode = 403
                         App.Response.StatusDescription = "Forbidden"
                         App.Response.End()
 
-                        sDeny = True
+                        bDeny = True
                     End If
                 End If
             End If
@@ -214,7 +214,7 @@ Public Class Global_WebMail
 
         End Try
 
-        Return sDeny
+        Return bDeny
     End Function
 
     Private Sub DoBeginProxyRequest(ByVal state As ProxyRequest)
