@@ -293,7 +293,7 @@ Public Class Global_WebMail
                             Catch ex As Exception
                                 Response.StatusCode = 403
                                 Response.StatusDescription = "403 Forbidden"
-                                Response.Write(ex.Message.ToString())
+                                Response.Write(ex.Message)
                             End Try
 
                             ' Skips the rest of the pipeline, including after the 403 written by

@@ -76,9 +76,7 @@ Public Class _default1
 
         ' The raw Host header may carry a port suffix such as ":8080", and it is passed on
         ' unchanged to the site lookups.
-        Dim sServerName As String = Request.ServerVariables("HTTP_HOST")
-
-        Return sServerName
+        Return Request.ServerVariables("HTTP_HOST")
 
     End Function
 

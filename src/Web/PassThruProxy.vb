@@ -104,7 +104,7 @@ Namespace Global.CylaTia.Web
             Catch ex As Exception
                 app.Response.StatusCode = 403
                 app.Response.StatusDescription = "403 Forbidden"
-                app.Response.Write(ex.Message.ToString())
+                app.Response.Write(ex.Message)
             End Try
             app.CompleteRequest()
         End Sub
