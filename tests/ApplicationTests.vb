@@ -2,8 +2,8 @@ Imports System.IO
 Imports System.Web
 
 ''' <summary>
-''' Job 1 (Application_Start) and job 6 (the output cache varies by session), through the
-''' application class as the host creates it.
+''' Application_Start and the output cache's variation by session, through the application class
+''' as the host creates it.
 ''' </summary>
 Public Class ApplicationTests
 

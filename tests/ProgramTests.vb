@@ -19,7 +19,10 @@ Public Class DefaultSite
 
 End Class
 
-''' <summary>Jobs 2 to 5 through the started program.</summary>
+''' <summary>
+''' The default page, the skins and legacy base checks and the XMPP proxy, through the started
+''' program.
+''' </summary>
 Public Class ProgramTests
     Implements IClassFixture(Of DefaultSite)
 
@@ -70,7 +73,10 @@ Public Class ProgramTests
 
 End Class
 
-''' <summary>Jobs 4 and 5 on copies of src/ with thread models 1 and 2, and legacy bases expired (2).</summary>
+''' <summary>
+''' The XMPP proxy and the legacy base check on copies of src/ with thread models 1 and 2, and
+''' legacy bases expired (2).
+''' </summary>
 Public Class AsyncSiteTests
 
     <Fact>
